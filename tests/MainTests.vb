@@ -65,6 +65,8 @@ Public Class MainTests
         IO.File.WriteAllText(IO.Path.Combine(Src, "notes.txt"), "x")
         Assert.That(Run("PFX", Src, Dest, Pfx, "secret"), [Is].EqualTo({"Sign"}))
         Assert.That(SignerOf(IO.Path.Combine(Dest, "a.pdf")), [Is].EqualTo("CN=SignPDF1 Test"))
+        ' main asks for a visible signature: a box on page 1.
+        Assert.That(New PdfReader(IO.Path.Combine(Dest, "a.pdf")).AcroFields.GetFieldPositions("Signature1"), [Is].EqualTo({1, 100, 100, 250, 150}))
         Assert.That(IO.File.Exists(IO.Path.Combine(Dest, "success.txt")))
         Assert.That(IO.File.Exists(IO.Path.Combine(Dest, "notes.txt")), [Is].False)
     End Sub
