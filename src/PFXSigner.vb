@@ -38,12 +38,13 @@ Namespace PFXSigner
         End Sub
 
         ''' <summary>
-        ''' A visible signature gets a box on page 1. Throws on a file that can't be signed.
+        ''' A visible signature gets a box on page 1. Throws on a file that can't be signed, and then
+        ''' writes no output file.
         ''' </summary>
         Public Sub Sign(ByVal SigReason As String, ByVal SigContact As String, ByVal SigLocation As String, ByVal visible As Boolean)
             Dim reader As New PdfReader(inputPDF)
-            Using fs As New IO.FileStream(outputPDF, IO.FileMode.Create, IO.FileAccess.Write)
-                Dim st As PdfStamper = PdfStamper.CreateSignature(reader, fs, ChrW(0))
+            Using ms As New IO.MemoryStream
+                Dim st As PdfStamper = PdfStamper.CreateSignature(reader, ms, ChrW(0))
                 Dim sap As PdfSignatureAppearance = st.SignatureAppearance
                 sap.SetCrypto(myCert.Akp, myCert.Chain, Nothing, PdfSignatureAppearance.WincerSigned)
                 sap.Reason = SigReason
@@ -53,6 +54,7 @@ Namespace PFXSigner
                     sap.SetVisibleSignature(New iTextSharp.text.Rectangle(100, 100, 250, 150), 1, Nothing)
                 End If
                 st.Close()
+                IO.File.WriteAllBytes(outputPDF, ms.ToArray())
             End Using
         End Sub
     End Class

@@ -24,15 +24,16 @@ Namespace TokenSigner
         End Function
 
         ''' <summary>
-        ''' Returns False when there is no certificate or the file can't be signed.
+        ''' Returns False, and writes no output file, when there is no certificate or the file can't be
+        ''' signed.
         ''' </summary>
         Public Function SignPdfFile(ByVal src As String, ByVal dest As String) As Boolean
             If myCert Is Nothing Then Return False
             Const ContentSize As Integer = 8192
             Try
                 Dim reader As New PdfReader(src)
-                Using fs As New IO.FileStream(dest, IO.FileMode.Create, IO.FileAccess.Write)
-                    Dim sap As PdfSignatureAppearance = PdfStamper.CreateSignature(reader, fs, ChrW(0)).SignatureAppearance
+                Using ms As New IO.MemoryStream
+                    Dim sap As PdfSignatureAppearance = PdfStamper.CreateSignature(reader, ms, ChrW(0)).SignatureAppearance
                     Dim dic As New PdfSignature(PdfName.AdobePpklite, PdfName.AdbePkcs7Detached)
                     dic.Date = New PdfDate(sap.SignDate)
                     dic.Name = myCert.GetNameInfo(X509NameType.SimpleName, False)
@@ -59,6 +60,7 @@ Namespace TokenSigner
                     Dim update As New PdfDictionary
                     update.Put(PdfName.Contents, New PdfString(contents).SetHexWriting(True))
                     sap.Close(update)
+                    IO.File.WriteAllBytes(dest, ms.ToArray())
                 End Using
                 Return True
             Catch ex As Exception

@@ -149,7 +149,7 @@ Module mdlMain
         Next
         ' One signed file is enough for success.txt, even if others failed.
         If iFileProcessed = True Then
-            IO.File.Create(DestPath & "\" & "success.txt")
+            IO.File.Create(DestPath & "\" & "success.txt").Close()
             MsgBox("Digitally signed Certificate created successfully", MsgBoxStyle.Information, "Sign")
         Else
         End If

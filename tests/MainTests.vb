@@ -80,9 +80,13 @@ Public Class MainTests
 
     <Test>
     Public Sub PdfThatCannotBeSignedIsMovedAsNotSign()
+        ' b.pdf reads well but has an owner password, so it fails only when the signature is made.
+        Using fs As New IO.FileStream(IO.Path.Combine(Src, "b.pdf"), IO.FileMode.Create)
+            PdfEncryptor.Encrypt(New PdfReader(IO.Path.Combine(Src, "a.pdf")), fs, True, Nothing, "owner", 0)
+        End Using
         IO.File.WriteAllText(IO.Path.Combine(Src, "a.pdf"), "not a pdf")
-        Assert.That(Run("PFX", Src, Dest, Pfx, "secret"), Has.Count.EqualTo(2).And.No.EqualTo("Sign"))
-        Assert.That(IO.Directory.GetFiles(Dest).Select(AddressOf IO.Path.GetFileName), [Is].EqualTo({"NotSigna.pdf"}))
+        Assert.That(Run("PFX", Src, Dest, Pfx, "secret"), Has.Count.EqualTo(4).And.No.EqualTo("Sign"))
+        Assert.That(IO.Directory.GetFiles(Dest).Select(AddressOf IO.Path.GetFileName), [Is].EquivalentTo({"NotSigna.pdf", "NotSignb.pdf"}))
     End Sub
 
     <Test>
